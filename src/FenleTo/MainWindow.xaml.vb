@@ -1,0 +1,8 @@
+Namespace FenleTo
+''' <summary>
+''' XAML-backed main window; Application.xaml's StartupUri constructs it at startup.
+''' </summary>
+Class MainWindow
+
+End Class
+End Namespace
