@@ -11,7 +11,7 @@ Imports System.Windows.Threading
 Imports ControlzEx.Theming
 
 Namespace FenleTo
-Public Class MainWindow
+Partial Public Class MainWindow
     Inherits MahApps.Metro.Controls.MetroWindow
     Private Const CON_PROCESS_MAX_LAUNCH As Integer = 32
 

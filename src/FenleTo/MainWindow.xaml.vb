@@ -2,7 +2,7 @@ Namespace FenleTo
 ''' <summary>
 ''' XAML-backed main window; Application.xaml's StartupUri constructs it at startup.
 ''' </summary>
-Class MainWindow
+Partial Class MainWindow
 
 End Class
 End Namespace
