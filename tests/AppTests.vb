@@ -18,4 +18,18 @@ Public Class AppTests
         Assert.Contains("CustomAccentId", keys)
         Assert.Contains("MahApps.Brushes.Accent", keys)
     End Sub
+
+    <Fact>
+    Public Sub StartFindsTheWindowAndItsTheme()
+        ' StartupUri "MainWindow.xaml" and the window's merged "themes/generic.xaml" resolve to these.
+        Dim names As New List(Of String)
+        Using reader As New ResourceReader(App.GetManifestResourceStream("App.g.resources"))
+            Dim entries = reader.GetEnumerator()
+            While entries.MoveNext()
+                names.Add(CStr(entries.Key))
+            End While
+        End Using
+        Assert.Contains("mainwindow.baml", names)
+        Assert.Contains("themes/generic.baml", names)
+    End Sub
 End Class
