@@ -147,8 +147,8 @@ Partial Public Class MainWindow
                     dpiY = dpi.CompositionTarget.TransformToDevice.M22
 
 
-                    _ScreenWidth = CInt(raw_dpi.X * dpiX)
-                    _ScreenHeight = CInt(raw_dpi.Y * dpiY)
+                    _ScreenWidth = CInt(raw_dpi.X / dpiX)
+                    _ScreenHeight = CInt(raw_dpi.Y / dpiY)
 
                     Me.Width = _ScreenWidth
                     Me.Height = _ScreenHeight
@@ -270,7 +270,7 @@ Partial Public Class MainWindow
             Dim calNewStyle = New Style(GetType(CalendarDayButton), calOriginStype)
 
             Dim triggerNormalDay = New Trigger() With {
-                .Property = Control.ForegroundProperty,
+                .Property = CalendarDayButton.IsInactiveProperty,
                 .Value = False
             }
             triggerNormalDay.Setters.Add(New Setter(Control.ForegroundProperty, Brushes.White))
