@@ -78,7 +78,11 @@ Namespace AppHost
                     ' The type is recorded before the constructor runs, so code inside that
                     ' constructor sees it as already being created.
                     s_WindowBeingCreated.Add(GetType(T), Nothing)
-                    result = New T()
+                    Try
+                        result = New T()
+                    Finally
+                        s_WindowBeingCreated.Remove(GetType(T))
+                    End Try
                 Else
                     result = instance
                 End If
