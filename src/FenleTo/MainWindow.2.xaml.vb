@@ -138,11 +138,9 @@ Partial Public Class MainWindow
                     Me.Top = info.WorkArea.Top
 
                     Dim dpi As PresentationSource = PresentationSource.FromVisual(System.Windows.Application.Current.MainWindow)
-                    Dim dpiX As Integer
-                    Dim dpiY As Integer
+                    Dim dpiX As Double
+                    Dim dpiY As Double
 
-                    ' Assigning to an Integer rounds the device scale factor to a whole number, so
-                    ' 1.25 becomes 1 and 1.75 becomes 2.
                     dpiX = dpi.CompositionTarget.TransformToDevice.M11
                     dpiY = dpi.CompositionTarget.TransformToDevice.M22
 
