@@ -125,11 +125,10 @@ Partial Public Class MainWindow
                     .Size = CType(Marshal.SizeOf(GetType(MonitorInfo)), UInteger)
                 }
                 If GetMonitorInfo(hMonitor, info) Then
-                    Dim raw_dpi As Point
-                    ' raw_dpi holds the monitor's full bounds in device pixels, for example 1920
-                    ' by 1080.
-                    raw_dpi.X = info.Monitor.Right - info.Monitor.Left
-                    raw_dpi.Y = info.Monitor.Bottom - info.Monitor.Top
+                    Dim monitorPixels As Point
+                    ' The monitor's full bounds in device pixels, for example 1920 by 1080.
+                    monitorPixels.X = info.Monitor.Right - info.Monitor.Left
+                    monitorPixels.Y = info.Monitor.Bottom - info.Monitor.Top
                     Me.WindowStartupLocation = WindowStartupLocation.Manual
                     Me.WindowState = WindowState.Normal
                     ' The window starts at the work-area origin but is sized from the full monitor
@@ -137,16 +136,16 @@ Partial Public Class MainWindow
                     Me.Left = info.WorkArea.Left
                     Me.Top = info.WorkArea.Top
 
-                    Dim dpi As PresentationSource = PresentationSource.FromVisual(System.Windows.Application.Current.MainWindow)
+                    Dim source As PresentationSource = PresentationSource.FromVisual(System.Windows.Application.Current.MainWindow)
                     Dim dpiX As Double
                     Dim dpiY As Double
 
-                    dpiX = dpi.CompositionTarget.TransformToDevice.M11
-                    dpiY = dpi.CompositionTarget.TransformToDevice.M22
+                    dpiX = source.CompositionTarget.TransformToDevice.M11
+                    dpiY = source.CompositionTarget.TransformToDevice.M22
 
 
-                    _ScreenWidth = CInt(raw_dpi.X / dpiX)
-                    _ScreenHeight = CInt(raw_dpi.Y / dpiY)
+                    _ScreenWidth = CInt(monitorPixels.X / dpiX)
+                    _ScreenHeight = CInt(monitorPixels.Y / dpiY)
 
                     Me.Width = _ScreenWidth
                     Me.Height = _ScreenHeight
@@ -263,9 +262,9 @@ Partial Public Class MainWindow
 
             ' If no implicit CalendarDayButton style is found this is Nothing, and the new style
             ' then has no base.
-            Dim calOriginStype = TryCast(calDate.TryFindResource(GetType(CalendarDayButton)), Style)
+            Dim calOriginStyle = TryCast(calDate.TryFindResource(GetType(CalendarDayButton)), Style)
 
-            Dim calNewStyle = New Style(GetType(CalendarDayButton), calOriginStype)
+            Dim calNewStyle = New Style(GetType(CalendarDayButton), calOriginStyle)
 
             Dim triggerNormalDay = New Trigger() With {
                 .Property = CalendarDayButton.IsInactiveProperty,
@@ -343,7 +342,7 @@ Partial Public Class MainWindow
     ''' Width is that of the widest line, and empty text measures zero, which makes the ratio
     ''' infinite.
     ''' </summary>
-    Private Sub AjustFontSizeForArea(textBlock As TextBlock, targetWidth As Double)
+    Private Sub AdjustFontSizeForArea(textBlock As TextBlock, targetWidth As Double)
         ' 現在のフォントとテキストでのフォントの幅をテストサイズで計測
         Dim text = textBlock.Text
         Dim fontFamily = textBlock.FontFamily
@@ -402,7 +401,7 @@ Partial Public Class MainWindow
 
             ' The target is the smaller of the usable width and height, so the text fits the
             ' narrower side.
-            AjustFontSizeForArea(txtDateTime, Math.Min(GridLeft.Width - 45, GridLeft.Height - 30))
+            AdjustFontSizeForArea(txtDateTime, Math.Min(GridLeft.Width - 45, GridLeft.Height - 30))
 
             cmbThemeChange.LayoutTransform = scaleTransform
         Catch ex As Exception
