@@ -310,21 +310,21 @@ Partial Public Class MainWindow
                 If year = 1 Then
                     wareki = "令和元年"
                 Else
-                    wareki = String.Format($"令和{year}年")
+                    wareki = $"令和{year}年"
                 End If
             ElseIf dtDateTime.Year >= 1989 Then
                 Dim year As Integer = dtDateTime.Year - 1988
                 If year = 1 Then
                     wareki = "平成元年"
                 Else
-                    wareki = String.Format($"平成{year}年")
+                    wareki = $"平成{year}年"
                 End If
             ElseIf dtDateTime.Year >= 1926 Then
                 Dim year As Integer = dtDateTime.Year - 1925
                 If year = 1 Then
                     wareki = "昭和元年"
                 Else
-                    wareki = String.Format($"昭和{year}年")
+                    wareki = $"昭和{year}年"
                 End If
             Else
                 wareki = "（和暦未対応）"
